@@ -2,14 +2,14 @@ Imports System.Text.RegularExpressions
 
 Module utils
 
-    Private pluginFolder As String = currentDir() & "GalbeRiaUtils\"
+    Private pluginFolder As String = currentDir() & "GalbeRiaUtils/"
     Private cfgFile As String = pluginFolder + "config.xml"
 
     Public config As _config = Nothing
 
 
     Public Function currentDir() As String
-        Return AppDomain.CurrentDomain.BaseDirectory & "Plugins\"
+        Return AppDomain.CurrentDomain.BaseDirectory & "Plugins/"
     End Function
 
     Public Sub loadConfig()
