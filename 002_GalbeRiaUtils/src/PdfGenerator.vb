@@ -24,7 +24,7 @@ Public Class PdfGenerator
 			Dim filename As String = tpl.Element("document").Element("file").Attribute("name").Value
 			Dim path As String = tpl.Element("document").Attribute("path").Value
 			If Not Directory.Exists(path) Then Directory.CreateDirectory(path)
-			Dim f As String = String.Format("{0}\{1}.pdf", path, filename)
+			Dim f As String = String.Format("{0}/{1}.pdf", path, filename)
 			documents.parseVars(data, f)
 			fs = New FileStream(f, FileMode.Create)
 			Dim doc As New iTextSharp.text.Document(New iTextSharp.text.Rectangle(get_measure(tpl.Element("document").Element("template").Attribute("width").Value), get_measure(tpl.Element("document").Element("template").Attribute("height").Value)), 0, 0, 0, 0)
@@ -44,7 +44,7 @@ Public Class PdfGenerator
 				Select Case tag.Name.LocalName.ToLower
 					Case "background"
 						'add background image'
-						Dim picpath As String = String.Format("{0}\{1}", tpl.Element("document").Attribute("path").Value, tag.Attribute("src").Value)
+						Dim picpath As String = String.Format("{0}/{1}", tpl.Element("document").Attribute("path").Value, tag.Attribute("src").Value)
 						If File.Exists(picpath) Then
 							Dim pic As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(picpath)
 							If Not IsNothing(tag.Attribute("scale")) Then pic.ScalePercent(tag.Attribute("scale").Value)
@@ -115,7 +115,7 @@ Public Class PdfGenerator
 
 					Case "image"
 						'print image
-						Dim picpath As String = String.Format("{0}\{1}", tpl.Element("document").Attribute("path").Value, tag.Attribute("src").Value)
+						Dim picpath As String = String.Format("{0}/{1}", tpl.Element("document").Attribute("path").Value, tag.Attribute("src").Value)
 						If File.Exists(picpath) Then
 							Dim pic As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(picpath)
 							If Not IsNothing(tag.Attribute("scale")) Then pic.ScalePercent(tag.Attribute("scale").Value)
