@@ -110,7 +110,7 @@ namespace GalveVio
 
         public ArmedFailure Activate()
         {
-            return null;
+            return ArmedFailure.Create(this);
         }
     }
 
