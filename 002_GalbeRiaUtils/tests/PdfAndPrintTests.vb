@@ -1,5 +1,3 @@
-Imports iTextSharp.text.pdf
-
 ''' <summary>
 ''' PDFs are written to a folder of their own, and lpr is the stand-in from stubs/lpr, put first on
 ''' PATH, that records each job in that folder's jobs.txt.
