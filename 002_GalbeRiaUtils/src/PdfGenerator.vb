@@ -146,6 +146,7 @@ Public Class PdfGenerator
 			Return True
 		Catch ex As Exception
 			mySYS.log.addlog(ex.ToString, clsLog.Level.FATAL, m_strclassname)
+			If Not IsNothing(fs) Then fs.Close()
 			Return False
 		End Try
 	End Function

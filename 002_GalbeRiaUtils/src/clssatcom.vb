@@ -61,7 +61,7 @@ Public Class clsSATCOM
         Try
             If CBool(config.getValue("ACARS.SATCOMEnabled")) Then
                 log.addlog("Loading SATCOM module...", clsLog.Level.INFO, MODULE_NAME)
-                satcomDirectory = New Dictionary(Of String, SATCOM_DIR_ENTRY)
+                satcomDirectory = New Dictionary(Of String, SATCOM_DIR_ENTRY)(StringComparer.OrdinalIgnoreCase)
 
                 readDirectoryFile()
                 skype = New Skype
@@ -224,7 +224,7 @@ Public Class clsSATCOM
     Private Function removeDirectoryEntry(ByVal alias_name As String) As Boolean
         Try
             Dim xmlDirectory As XDocument = XDocument.Load(directoryFile)
-            For Each entry In xmlDirectory.Element("directory").Elements
+            For Each entry In xmlDirectory.Element("directory").Elements.ToList
                 If entry.Attribute("alias").Value = alias_name Then
                     entry.Remove()
                 End If

@@ -7,7 +7,7 @@ Public Class printer
 	''' <param name="ip">IP address of the printer</param>
 	''' <param name="queue">Printing queue on the printer</param>
 	Public Shared Function SendToPrinter(ByVal fileName As String, ByVal ip As String, ByVal queue As String) As Boolean
-		Dim p As Diagnostics.Process
+		Dim p As Diagnostics.Process = Nothing
 		mySYS.log.addlog(String.Format("sending <{0}> to printer...", fileName), clsLog.Level.INFO, m_strclassname)
 		Try
 			p = New Diagnostics.Process
@@ -22,6 +22,8 @@ Public Class printer
 		Catch ex As Exception
 			mySYS.log.addlog(ex.ToString, clsLog.Level.FATAL, m_strclassname)
 			Return False
+		Finally
+			If Not IsNothing(p) Then p.Dispose()
 		End Try
 	End Function
 End Class

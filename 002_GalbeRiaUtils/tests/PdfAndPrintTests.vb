@@ -65,6 +65,23 @@ Public Class PdfAndPrintTests
     End Sub
 
     <Fact>
+    Public Sub FromTemplateReleasesTheFileWhenAnElementIsBroken()
+        Dim template = <document path=<%= folder %>>
+                           <file name="draft"/>
+                           <template width="100" height="100">
+                               <text font="Helvetica" size="12" y="20">no x</text>
+                           </template>
+                           <fonts><font name="Helvetica" location="/no/such/font.ttf"/></fonts>
+                           <colors/>
+                       </document>
+        Assert.False(New PdfGenerator().fromTemplate(New XDocument(template), New Dictionary(Of String, String)))
+
+        template.<template>.<text>.@x = "10"
+        template.Add(<printer mode="driver"/>)
+        Assert.True(New PdfGenerator().fromTemplate(New XDocument(template), New Dictionary(Of String, String)))
+    End Sub
+
+    <Fact>
     Public Sub SendToPrinterStartsLprAndFailsWithoutIt()
         IO.File.WriteAllText(folder & "/letter.txt", "hello")
         Assert.True(printer.SendToPrinter(folder & "/letter.txt", "printhost", "letters"))
