@@ -450,6 +450,9 @@ namespace GalveVio
             binding.ReceiveTimeout = TimeSpan.MaxValue;
             binding.ReaderQuotas.MaxArrayLength = int.MaxValue;
             binding.ReaderQuotas.MaxBytesPerRead = int.MaxValue;
+            // The channel of a faulted connection or a failed try is released before the next.
+            if (this.host != null)
+                ((ICommunicationObject)this.host).Abort();
             this.host = new DuplexChannelFactory<ISDK>(this,
                 binding,
                 new EndpointAddress(connectURL))
@@ -487,6 +490,8 @@ namespace GalveVio
         public void Dispose()
         {
             disposed = true;
+            if (host != null)
+                ((ICommunicationObject)host).Abort();
         }
 
 
@@ -584,7 +589,7 @@ namespace GalveVio
             }
             catch { }
 
-            return true;
+            return false;
         }
 
         public IEnumerable<DataRefDescription> getDataRefDescriptions()
@@ -713,21 +718,24 @@ namespace GalveVio
 
             var id = host.createArmedFailure(failures.Select(f => f.id).ToArray(), condition);
 
-            ArmedFailure newAF = null;
+            ArmedFailure newAF = null, result;
 
             // A push from the host may have added this id already. In that case the existing
             // instance is returned and onNew is not raised a second time.
             lock (armedFailures)
+            {
                 if (!armedFailures.ContainsKey(id))
                 {
                     newAF = armedFailures[id] = new ArmedFailure(id, this, condition, false);
                     armedFailures[id].failures = failures;
                 }
+                result = armedFailures[id];
+            }
 
             if(newAF != null)
                 newAF.notify();
             
-            return armedFailures[id];
+            return result;
         }
 
         internal void resetArmedFailure(ArmedFailure armedFailure)
@@ -756,11 +764,17 @@ namespace GalveVio
 
         public bool windshearArmed()
         {
+            if (!isConnected)
+                throw new NotConnectedException();
+
             return host.windshearArmed();
         }
 
         public void clearWindshear()
         {
+            if (!isConnected)
+                throw new NotConnectedException();
+
             host.clearWindshear();
         }
 

@@ -64,6 +64,7 @@ public class GalveVioTests
     {
         var offline = new DataRef("sim/altitude", new GalbeRiaConnect());
         Assert.Throws<DataRefNotReady>(() => offline.value);
+        Assert.Throws<InvalidData>(() => offline.value = 100.0);
         Assert.Equal(DataRefStateEnum.Error, new DataRef("sim/nothing", connection).DataRefState);
 
         var altitude = new DataRef<double>("sim/altitude", connection);
