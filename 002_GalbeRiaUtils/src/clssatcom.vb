@@ -280,7 +280,7 @@ Public Class clsSATCOM
                 Case "addentry"
                     Dim reply = validateHTTPRequest(request, {"service", "alias", "skypeName"}, False, True)
                     If reply("result") = "true" Then
-                        If satcomDirectory.ContainsKey(reply("alias").ToUpper) Then
+                        If satcomDirectory.ContainsKey(reply("alias")) Then
                             response.ResponseString = "ALIAS ALREADY EXISTS"
                             Exit Select
                         End If
