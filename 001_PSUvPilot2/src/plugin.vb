@@ -67,7 +67,7 @@ Public Class plugin
     End Sub
 
     ' Client did receive a message -> deal with incoming commands
-    Private Sub client_onMessageReveived(ByVal message As String) Handles client.onMessageReceived
+    Private Sub client_onMessageReceived(ByVal message As String) Handles client.onMessageReceived
         Try
             debug(">raw: " & message)
             Dim args As String() = message.Split("|")
