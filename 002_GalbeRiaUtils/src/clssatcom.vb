@@ -23,13 +23,13 @@ Public Class clsSATCOM
         Dim phone2Number As String
         Dim phone3Number As String
         Dim phone4Number As String
-        Dim wNumber As String
+        Dim channelName As String
 
         Sub New(ByVal Name As String, ByVal eService As SERVICE_TYPES, Optional ByVal sSkypeName As String = "", Optional ByVal sChannelName As String = "")
             Me.sAlias = Name
             Me.eService = eService
             Me.skypeName = sSkypeName
-            Me.wNumber = sChannelName
+            Me.channelName = sChannelName
         End Sub
     End Structure
 
@@ -129,7 +129,7 @@ Public Class clsSATCOM
                         sReply &= row.Value.skypeName.PadLeft(20, " ")
                     Case SERVICE_TYPES.TEAMSPEAK
                         sReply &= row.Key.PadLeft(20, " ")
-                        sReply &= row.Value.wNumber.PadLeft(20, " ")
+                        sReply &= row.Value.channelName.PadLeft(20, " ")
                 End Select
 
             Next
