@@ -9,10 +9,10 @@ Public Class PdfGenerator
 	Private fonts As New Dictionary(Of String, String)
 	Private colors As New Dictionary(Of String, Integer())
 
-	Private Function get_measure(ByVal b As Integer) As Integer
+	Private Function get_measure(ByVal millimetres As Integer) As Integer
 		' Converts millimetres to PDF points (72 / 25.4). Integer in and out, so the result is
 		' rounded: 210 gives 595.27, returned as 595.
-		Return b * 2.83464567
+		Return millimetres * 2.83464567
 	End Function
 	''' <summary>
 	''' Open a document from an XML template
