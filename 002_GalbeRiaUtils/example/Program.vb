@@ -1,5 +1,5 @@
 ''' <summary>
-''' Runs the library's jobs from a shell:
+''' Runs the library's parts from a shell:
 '''   satcom STEP...            SATCOM requests on one clsSATCOM; a STEP is a request URL, or
 '''                             ring:ID:PARTNER to ring a call in through the Skype stand-in
 '''   pdf TEMPLATE key=value... a PDF from an XML template
